@@ -4,7 +4,6 @@ Partial Public Class FtpSyncAgent
 
 
 #Region "EMBEDDED FTP CREDENTIALS HERE"
-    Private FTP_USER As String = "<FTP_USER>"
 #End Region
 
 
@@ -13,12 +12,6 @@ Partial Public Class FtpSyncAgent
 #End Region
 
 #Region "PRIVATE VARIABLES"
-    Private ReadOnly _BackupRoot As String =
-    "C:\SyncData\Backups"
-
-    Private ReadOnly _WinScpCom As String =
-    "C:\SyncData\WinSCPPortable\Data\App\winscp\WinSCP.com"
-
     Private _CurrentActivity As String
 
 #End Region
@@ -66,7 +59,7 @@ Partial Public Class FtpSyncAgent
             If String.IsNullOrWhiteSpace(user) Then Throw New ApplicationException("FTP User missing in INI.")
             If String.IsNullOrWhiteSpace(password) Then Throw New ApplicationException("FTP Password missing in INI.")
 
-            Dim mappings As List(Of FolderMap) = LoadMappings(ApplicationHandler.iniFile)
+            Dim mappings As List(Of FolderMapping) = LoadMappings(ApplicationHandler.iniFile)
 
             If mappings.Count = 0 Then
                 Throw New ApplicationException("No Folder sections found in INI.")
@@ -86,7 +79,7 @@ Partial Public Class FtpSyncAgent
 
             ReportProgress(0, "", "Scanning remote folders...")
 
-            For Each map As FolderMap In mappings
+            For Each map As FolderMapping In mappings
 
                 _CancelSource.Token.ThrowIfCancellationRequested()
 
@@ -107,7 +100,7 @@ Partial Public Class FtpSyncAgent
             _TotalFiles = mappings.Count
             _ProcessedFiles = 0
 
-            For Each map As FolderMap In mappings
+            For Each map As FolderMapping In mappings
 
                 _CancelSource.Token.ThrowIfCancellationRequested()
 
@@ -181,19 +174,6 @@ Partial Public Class FtpSyncAgent
 
 #Region "PRIVATE METHODS"
 
-    Private Function CalculatePercent() As Integer
-
-        If _TotalFiles <= 0 Then Return 0
-
-        Dim v As Integer =
-        CInt(_ProcessedFiles / _TotalFiles * 100)
-
-        If v < 0 Then Return 0
-        If v > 100 Then Return 100
-
-        Return v
-
-    End Function
 
 #End Region
 

@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Text
 Imports System.Threading
 
-Public Class FtpSyncAgent
+Partial Public Class FtpSyncAgent
 
     Private _CancelSource As CancellationTokenSource
 
@@ -52,202 +52,6 @@ Public Class FtpSyncAgent
         _BackupRoot = "C:\SyncAgent.Backups"
     End Sub
 
-    Public Async Function SyncOnlyAsync() As Task
-        Log("APP START")
-
-        _CancelSource = New CancellationTokenSource()
-
-        Await Task.Run(
-        Async Function()
-
-            Dim iniFile As String = Path.Combine(
-            AppDomain.CurrentDomain.BaseDirectory,
-            "WELDEZOAgent.ini"
-        )
-
-            If Not File.Exists(iniFile) Then
-                Throw New FileNotFoundException(
-                "INI file not found: " & iniFile
-            )
-            End If
-
-            Dim mappings = LoadMappings(iniFile)
-
-            _BackupSession =
-            DateTime.Now.ToString("yyyyMMdd_HHmmss")
-
-            For Each mapping In mappings
-
-                Log(
-                "SYNC START: " & mapping.LocalFolder _
-                & " <- " _
-                & mapping.RemoteFolder
-            )
-
-            Next
-
-            Await TestConnectionAsync(
-            FTP_HOST,
-            FTP_USER,
-            FTP_PASSWORD,
-            21
-        )
-
-            _TotalFiles = 0
-            _ProcessedFiles = 0
-            _TotalBytes = 0
-            _CompletedBytes = 0
-
-            _FailedItems.Clear()
-
-            For Each mapping In mappings
-
-                Await SynchronizeFolderAsync(
-                FTP_HOST,
-                FTP_USER,
-                FTP_PASSWORD,
-                21,
-                mapping
-            )
-
-                Log(
-                "SYNC COMPLETE: " &
-                mapping.LocalFolder
-            )
-
-            Next
-
-            If _FailedItems.Count > 0 Then
-
-                Throw New Exception(
-                "Update finished with errors."
-            )
-
-            End If
-
-            RunFilesFromIni(iniFile)
-
-            ReportProgress(
-            100,
-            "",
-            "Update complete."
-        )
-
-            Log("APP END")
-
-        End Function
-    )
-
-    End Function
-
-    Private Async Function TestConnectionAsync(
-    host As String,
-    user As String,
-    password As String,
-    port As Integer
-) As Task
-
-        Dim script As String =
-        Path.GetTempFileName() & ".txt"
-
-        Dim winScpLog As String =
-        Path.GetTempFileName() & ".log"
-
-        Dim account As String =
-        user & ":" & password
-
-        Dim result As FtpSyncAgent.ProcessResult =
-        Nothing
-
-        Try
-
-            'Script
-            Dim lines As New List(Of String)
-
-            'Login
-            lines.Add("open ftp://" _
-            & user & ":" _
-            & password _
-            & "@updates.example" _
-            & ":" & port _
-            & " -explicit")
-
-            'Test
-            lines.Add("ls")
-
-            'Exit
-            lines.Add("exit")
-
-            File.WriteAllText(
-            script,
-            String.Join(
-                Environment.NewLine,
-                lines
-            ),
-            Encoding.UTF8
-        )
-
-            result =
-            Await RunWinScpAsync(
-            script,
-            winScpLog
-        )
-
-            If result.ExitCode <> 0 Then
-
-                Dim msg As String =
-                "SFTP connection failed."
-
-                If File.Exists(
-                winScpLog
-            ) Then
-
-                    Dim logText =
-                    File.ReadAllText(
-                    winScpLog
-                )
-
-                    If logText.Length > 1200 Then
-
-                        logText =
-                        logText.Substring(
-                        logText.Length - 1200
-                    )
-
-                    End If
-
-                    msg &=
-                    Environment.NewLine _
-                    & Environment.NewLine _
-                    & logText
-
-                End If
-
-                Throw New Exception(msg)
-
-            End If
-
-            Log(
-            "CONNECTION OK: " _
-            & host
-        )
-
-        Finally
-
-            Try
-                File.Delete(script)
-            Catch
-            End Try
-
-            Try
-                File.Delete(winScpLog)
-            Catch
-            End Try
-
-        End Try
-
-    End Function
-
     Private Async Function SynchronizeFolderAsync(
     host As String,
     user As String,
@@ -293,7 +97,7 @@ Public Class FtpSyncAgent
             'Login
             lines.Add(
             "open ftp://" & user & ":" &
-            password & "@updates.example" &
+            password & "@" & ExtractHost(host) &
             ":" & port & " -explicit" &
             " -rawconfig=Counters\BaseReceived=0" &
             " -rawconfig=Counters\TotalTransfers=0" &

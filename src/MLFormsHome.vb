@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Microsoft.Win32
 
-Public Class MLFormsHome
+Partial Public Class MLFormsHome
     Private Const AppName As String = "891XAgent"
     Private _Agent As FtpSyncAgent
     Private _UpdateStartTime As DateTime
