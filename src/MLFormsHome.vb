@@ -56,6 +56,29 @@ Partial Public Class MLFormsHome
 
     End Sub
 
+    Private Sub CreateProgressByMemberConfig(name As String)
+        ProgressBar1.Value = 0
+        lblProgress.Text = "0%"
+        lblCurrentFile.Text = ""
+        lblStatus.Text = "Preparing " & name & "..."
+    End Sub
+
+    Private Async Function BeginUpdateAsync() As Task
+        _Agent = New FtpSyncAgent()
+        AddHandler _Agent.ProgressChanged, AddressOf Agent_ProgressChanged
+        _UpdateStartTime = DateTime.Now
+        _LastSpeedTime = _UpdateStartTime
+        _LastDownloadedBytes = 0
+        _CurrentSpeed = 0
+        Timer1.Start()
+        Try
+            Await _Agent.SyncOnlyAsync()
+            PlayUpdateCompleteSound()
+        Finally
+            Timer1.Stop()
+        End Try
+    End Function
+
     ''' <summary>
     ''' This may be raised off the UI thread. BeginInvoke fails once the handle is gone, so a form
     ''' closing between the checks and the call is ignored.
