@@ -1,0 +1,55 @@
+Imports System.Reflection
+Imports System.Threading
+
+' The window tests share the message list and one display, so they run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Runs window tests on an STA thread of their own and answers the message boxes they open.
+''' </summary>
+Public Module Ui
+    Public Messages As New List(Of String)
+    Public Answer As DialogResult = DialogResult.OK
+
+    Public Sub RunSta(body As Action)
+        Dim failure As Exception = Nothing
+        Dim worker As New Thread(
+            Sub()
+                Try
+                    SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
+                    Using closer As New System.Windows.Forms.Timer With {.Interval = 50}
+                        AddHandler closer.Tick, AddressOf AnswerMessageBoxes
+                        closer.Start()
+                        body()
+                    End Using
+                Catch ex As Exception
+                    failure = ex
+                End Try
+            End Sub)
+        Messages.Clear()
+        Answer = DialogResult.OK
+        worker.SetApartmentState(ApartmentState.STA)
+        worker.Start()
+        worker.Join()
+        If failure IsNot Nothing Then Throw New Exception(failure.Message, failure)
+    End Sub
+
+    Private Sub AnswerMessageBoxes(sender As Object, e As EventArgs)
+        For Each box As Form In Application.OpenForms.Cast(Of Form).ToList()
+            If box.GetType().Name <> "MessageBoxForm" Then Continue For
+            Messages.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(box)))
+            box.DialogResult = Answer
+        Next
+    End Sub
+
+    ''' <summary>Pumps the message loop until the condition holds; False after the time runs out.</summary>
+    Public Function WaitFor(condition As Func(Of Boolean), Optional seconds As Integer = 60) As Boolean
+        Dim deadline = DateTime.Now.AddSeconds(seconds)
+        Do Until condition()
+            If DateTime.Now > deadline Then Return False
+            Application.DoEvents()
+            Thread.Sleep(20)
+        Loop
+        Return True
+    End Function
+End Module
