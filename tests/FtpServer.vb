@@ -1,0 +1,61 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+
+''' <summary>
+''' Starts stubs/ftp-server on a free port over a temporary folder, and writes the INI the agent reads.
+''' </summary>
+Public Class FtpServer
+    Implements IDisposable
+
+    Public ReadOnly Root As String = Temp()
+    Public ReadOnly Port As Integer
+    Private ReadOnly _server As Process
+
+    ''' <param name="password">When given, the server's account takes this password instead of the embedded one.</param>
+    Public Sub New(Optional password As String = Nothing)
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Port = CType(listener.LocalEndpoint, IPEndPoint).Port
+        listener.Stop()
+        Dim stub = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ftp-server")
+        Dim args = $"""{Root}"" {Port}"
+        If password IsNot Nothing Then
+            args = $"-c ""import sys; sys.argv = sys.argv[1:]; exec(open(sys.argv[0]).read().replace('<FTP_PASSWORD>', '{password}'))"" ""{stub}"" " & args
+            stub = "/usr/bin/python3"
+        End If
+        _server = Process.Start(New ProcessStartInfo(stub, args) With {.UseShellExecute = False, .RedirectStandardError = True})
+        Dim deadline = DateTime.Now.AddSeconds(20)
+        Do
+            Try
+                Using client As New TcpClient("127.0.0.1", Port)
+                End Using
+                Exit Do
+            Catch ex As SocketException When DateTime.Now < deadline
+                Threading.Thread.Sleep(100)
+            End Try
+        Loop
+    End Sub
+
+    Public Shared Function Temp() As String
+        Return Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "891x-" & Guid.NewGuid().ToString("N"))).FullName
+    End Function
+
+    Public Sub AddFile(relativePath As String, Optional text As String = "data")
+        Dim target = Path.Combine(Root, relativePath)
+        Directory.CreateDirectory(Path.GetDirectoryName(target))
+        File.WriteAllText(target, text)
+    End Sub
+
+    ''' <summary>Writes the INI ([FTP] pointing here, then the given sections) and points iniFile at it.</summary>
+    Public Function UseIni(sections As String, Optional ftp As String = Nothing) As String
+        ApplicationHandler.iniFile = Path.Combine(Temp(), "891X.ini")
+        File.WriteAllText(ApplicationHandler.iniFile, If(ftp, $"[FTP]{vbLf}Host=localhost{vbLf}Port={Port}") & vbLf & sections)
+        Return ApplicationHandler.iniFile
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        ApplicationHandler.iniFile = "891X.ini"
+        Try : _server.Kill() : Catch : End Try
+    End Sub
+End Class
