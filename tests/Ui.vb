@@ -5,33 +5,39 @@ Imports System.Threading
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Runs window tests on an STA thread of their own and answers the message boxes they open.
+''' Runs window tests on one STA thread with a message loop, kept for the whole run (Mono's
+''' WindowsFormsSynchronizationContext posts to the thread that first made one), and answers the
+''' message boxes they open.
 ''' </summary>
 Public Module Ui
     Public Messages As New List(Of String)
     Public Answer As DialogResult = DialogResult.OK
+    Private ReadOnly UiThread As Control = StartUiThread()
 
-    Public Sub RunSta(body As Action)
-        Dim failure As Exception = Nothing
+    Private Function StartUiThread() As Control
+        Dim ready As New ManualResetEventSlim()
+        Dim host As Control = Nothing
         Dim worker As New Thread(
             Sub()
-                Try
-                    SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
-                    Using closer As New System.Windows.Forms.Timer With {.Interval = 50}
-                        AddHandler closer.Tick, AddressOf AnswerMessageBoxes
-                        closer.Start()
-                        body()
-                    End Using
-                Catch ex As Exception
-                    failure = ex
-                End Try
-            End Sub)
-        Messages.Clear()
-        Answer = DialogResult.OK
+                SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
+                host = New Control()
+                host.CreateControl()
+                Dim closer As New System.Windows.Forms.Timer With {.Interval = 50}
+                AddHandler closer.Tick, AddressOf AnswerMessageBoxes
+                closer.Start()
+                ready.Set()
+                Application.Run()
+            End Sub) With {.IsBackground = True}
         worker.SetApartmentState(ApartmentState.STA)
         worker.Start()
-        worker.Join()
-        If failure IsNot Nothing Then Throw New Exception(failure.Message, failure)
+        ready.Wait()
+        Return host
+    End Function
+
+    Public Sub RunSta(body As Action)
+        Messages.Clear()
+        Answer = DialogResult.OK
+        UiThread.Invoke(body)
     End Sub
 
     Private Sub AnswerMessageBoxes(sender As Object, e As EventArgs)
