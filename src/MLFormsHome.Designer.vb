@@ -25,6 +25,7 @@ Partial Class MLFormsHome
         Me.components = New System.ComponentModel.Container()
         Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(MLFormsHome))
         Me.btnUpdate = New System.Windows.Forms.Button()
+        Me.btnUpdateTools = New System.Windows.Forms.Button()
         Me.ProgressBar1 = New System.Windows.Forms.ProgressBar()
         Me.lblProgress = New System.Windows.Forms.Label()
         Me.lblStatus = New System.Windows.Forms.Label()
@@ -55,6 +56,16 @@ Partial Class MLFormsHome
         Me.btnUpdate.TabIndex = 0
         Me.btnUpdate.Text = "Update"
         Me.btnUpdate.UseVisualStyleBackColor = True
+        '
+        'btnUpdateTools
+        '
+        Me.btnUpdateTools.Location = New System.Drawing.Point(516, 407)
+        Me.btnUpdateTools.Margin = New System.Windows.Forms.Padding(2, 3, 2, 3)
+        Me.btnUpdateTools.Name = "btnUpdateTools"
+        Me.btnUpdateTools.Size = New System.Drawing.Size(122, 47)
+        Me.btnUpdateTools.TabIndex = 27
+        Me.btnUpdateTools.Text = "Update Tools"
+        Me.btnUpdateTools.UseVisualStyleBackColor = True
         '
         'ProgressBar1
         '
@@ -236,6 +247,7 @@ Partial Class MLFormsHome
         Me.Controls.Add(Me.lblProgress)
         Me.Controls.Add(Me.ProgressBar1)
         Me.Controls.Add(Me.btnUpdate)
+        Me.Controls.Add(Me.btnUpdateTools)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
         Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
         Me.KeyPreview = True
@@ -249,6 +261,7 @@ Partial Class MLFormsHome
     End Sub
 
     Friend WithEvents btnUpdate As Button
+    Friend WithEvents btnUpdateTools As Button
     Friend WithEvents ProgressBar1 As ProgressBar
     Friend WithEvents lblProgress As Label
     Friend WithEvents lblStatus As Label

@@ -347,7 +347,7 @@ Partial Public Class MLFormsHome
         Application.Exit()
     End Sub
 
-    Private Sub btnUpdateTools_Click(sender As Object, e As EventArgs)
+    Private Sub btnUpdateTools_Click(sender As Object, e As EventArgs) Handles btnUpdateTools.Click
         If MessageBox.Show("Do you want to update 891X now?", "891X Updater", MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then Exit Sub
         iniFile = "891XONE.ini"
 

@@ -13,8 +13,9 @@ Public Class FtpServer
     Private ReadOnly _server As Process
 
     ''' <param name="password">When given, the server's account takes this password instead of the embedded one.</param>
-    Public Sub New(Optional password As String = Nothing)
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+    ''' <param name="listenPort">0 takes a free port.</param>
+    Public Sub New(Optional password As String = Nothing, Optional listenPort As Integer = 0)
+        Dim listener As New TcpListener(IPAddress.Loopback, listenPort)
         listener.Start()
         Port = CType(listener.LocalEndpoint, IPEndPoint).Port
         listener.Stop()

@@ -39,6 +39,32 @@ Public Class UpdateTests
     End Sub
 
     <Fact>
+    Public Sub UpdateToolsSwitchesToTheToolsIniOnYes()
+        ' The shipped 891XONE.ini names port 2121 and the folders /891XONE -> Tools.
+        Using server As New FtpServer(listenPort:=2121)
+            server.AddFile("891XONE/tool.txt", "tool")
+            Dim local = Path.GetFullPath("Tools")
+            If Directory.Exists(local) Then Directory.Delete(local, True)
+            RunSta(Sub()
+                       Using form As New MLFormsHome()
+                           form.Show()
+                           Answer = DialogResult.No
+                           form.btnUpdateTools.PerformClick()
+                           Assert.Equal("891X.ini", ApplicationHandler.iniFile)
+                           Answer = DialogResult.Yes
+                           form.btnUpdateTools.PerformClick()
+                           Assert.Equal("891XONE.ini", ApplicationHandler.iniFile)
+                           Answer = DialogResult.OK
+                           form.btnUpdate.PerformClick()
+                           WaitFor(Function() form.lblStatus.Text = "Update completed." OrElse Messages.Count > 2)
+                       End Using
+                   End Sub)
+            Assert.Equal({"Do you want to update 891X now?", "Do you want to update 891X now?"}, Messages)
+            Assert.Equal("tool", File.ReadAllText(Path.Combine(local, "tool.txt")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Async Function SyncErrorsNameTheirCause() As Task
         Using server As New FtpServer()
             server.UseIni(Folder(1, "/891X", FtpServer.Temp()))
