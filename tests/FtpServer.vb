@@ -11,6 +11,7 @@ Public Class FtpServer
     Public ReadOnly Root As String = Temp()
     Public ReadOnly Port As Integer
     Private ReadOnly _server As Process
+    Private ReadOnly _programFolder As String = Environment.CurrentDirectory
 
     ''' <param name="password">When given, the server's account takes this password instead of the embedded one.</param>
     ''' <param name="listenPort">0 takes a free port.</param>
@@ -19,6 +20,9 @@ Public Class FtpServer
         listener.Start()
         Port = CType(listener.LocalEndpoint, IPEndPoint).Port
         listener.Stop()
+        ' The agent backs up into "C:\SyncAgent.Backups" under the current folder (a literal folder
+        ' name under Mono), which the program folder must not collect.
+        Environment.CurrentDirectory = Temp()
         Dim stub = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ftp-server")
         Dim args = $"""{Root}"" {Port}"
         If password IsNot Nothing Then
@@ -57,6 +61,7 @@ Public Class FtpServer
 
     Public Sub Dispose() Implements IDisposable.Dispose
         ApplicationHandler.iniFile = "891X.ini"
+        Environment.CurrentDirectory = _programFolder
         Try : _server.Kill() : Catch : End Try
     End Sub
 End Class

@@ -43,8 +43,8 @@ Public Class UpdateTests
         ' The shipped 891XONE.ini names port 2121 and the folders /891XONE -> Tools.
         Using server As New FtpServer(listenPort:=2121)
             server.AddFile("891XONE/tool.txt", "tool")
+            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "891XONE.ini"), "891XONE.ini")
             Dim local = Path.GetFullPath("Tools")
-            If Directory.Exists(local) Then Directory.Delete(local, True)
             RunSta(Sub()
                        Using form As New MLFormsHome()
                            form.Show()
