@@ -26,7 +26,9 @@ Public Module Ui
                 AddHandler closer.Tick, AddressOf AnswerMessageBoxes
                 closer.Start()
                 ready.Set()
-                Application.Run()
+                Do ' TrayHelper.ExitApp ends the loop through Application.Exit; later tests need it again.
+                    Application.Run()
+                Loop
             End Sub) With {.IsBackground = True}
         worker.SetApartmentState(ApartmentState.STA)
         worker.Start()
