@@ -60,7 +60,10 @@ while IFS= read -r line || [[ -n $line ]]; do
         *) echo "Unknown command '${words[0]}'"; exit 1 ;;
     esac
 done < "$script"
-# lftp runs under the name WinSCP, as the real client's process is named, so KillWinScpProcesses finds it.
+# lftp runs from a copy named WinSCP, as the real client's process is named, so that
+# KillWinScpProcesses finds it (Mono names a process after its executable file).
 bin="${TMPDIR:-/tmp}/winscp-stand-in"
-mkdir -p "$bin" && ln -sf "$(command -v lftp)" "$bin/WinSCP"
+if [[ ! -x $bin/WinSCP ]]; then
+    mkdir -p "$bin" && cp "$(command -v lftp)" "$bin/WinSCP.$$" && mv -f "$bin/WinSCP.$$" "$bin/WinSCP"
+fi
 exec "$bin/WinSCP" -c "$commands"

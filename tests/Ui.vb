@@ -50,6 +50,13 @@ Public Module Ui
         Next
     End Sub
 
+    ''' <summary>
+    ''' Whether a WinSCP process runs. Mono names its own child processes by their full path.
+    ''' </summary>
+    Public Function WinScpRunning() As Boolean
+        Return Process.GetProcesses().Any(Function(p) p.ProcessName.EndsWith("WinSCP"))
+    End Function
+
     ''' <summary>Pumps the message loop until the condition holds; False after the time runs out.</summary>
     Public Function WaitFor(condition As Func(Of Boolean), Optional seconds As Integer = 60) As Boolean
         Dim deadline = DateTime.Now.AddSeconds(seconds)

@@ -117,7 +117,7 @@ Public Class UpdateTests
                 End Sub
             Await Assert.ThrowsAsync(Of OperationCanceledException)(Function() agent.SyncOnlyAsync())
             Assert.Equal("Update cancelled.", statuses.Last())
-            Assert.Empty(Process.GetProcessesByName("WinSCP"))
+            Assert.False(WinScpRunning())
             Assert.False(File.Exists(Path.Combine(second, "x.txt")))
         End Using
     End Function
