@@ -1,3 +1,4 @@
+Imports System.IO
 Imports System.Reflection
 Imports System.Threading
 
@@ -49,6 +50,14 @@ Public Module Ui
             box.DialogResult = Answer
         Next
     End Sub
+
+    ''' <summary>An executable shell script that creates the marker file when it runs.</summary>
+    Public Function TouchScript(marker As String) As String
+        Dim script = Path.Combine(FtpServer.Temp(), "touch.sh")
+        File.WriteAllText(script, "#!/bin/sh" & vbLf & "touch '" & marker & "'" & vbLf)
+        Process.Start("chmod", "+x " & script).WaitForExit()
+        Return script
+    End Function
 
     ''' <summary>
     ''' Whether a WinSCP process runs. Mono names its own child processes by their full path.
