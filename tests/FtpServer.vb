@@ -42,8 +42,18 @@ Public Class FtpServer
         Loop
     End Sub
 
+    ''' <summary>Test folders, emptied once a run: cancelled transfers leave large partial files.</summary>
+    Private Shared ReadOnly TempRoot As String = ClearedTempRoot()
+
+    Private Shared Function ClearedTempRoot() As String
+        Dim root = Path.Combine(Path.GetTempPath(), "891x-tests")
+        ' rm, since Mono cannot delete the agent's backup folders, whose names hold backslashes.
+        Process.Start("rm", "-rf " & root).WaitForExit()
+        Return root
+    End Function
+
     Public Shared Function Temp() As String
-        Return Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "891x-" & Guid.NewGuid().ToString("N"))).FullName
+        Return Directory.CreateDirectory(Path.Combine(TempRoot, Guid.NewGuid().ToString("N"))).FullName
     End Function
 
     Public Sub AddFile(relativePath As String, Optional text As String = "data")

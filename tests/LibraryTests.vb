@@ -132,13 +132,13 @@ Public Class LibraryPartTests
                    Assert.Equal({"Open", "Custom", "", "Exit"}, items.Select(Function(i) i.Text))
                    Assert.IsType(Of ToolStripSeparator)(items(2))
 
-                   form.WindowState = FormWindowState.Minimized
-                   Assert.True(WaitFor(Function() Not form.Visible, 10))
-                   tray.ShowForm()
-                   WaitFor(Function() form.Visible, 10)
                    form.Close()
                    Assert.False(form.Visible)
                    Assert.False(form.IsDisposed)
+                   tray.ShowForm()
+                   Assert.True(form.Visible)
+                   form.WindowState = FormWindowState.Minimized
+                   Assert.True(WaitFor(Function() Not form.Visible, 10))
                    tray.ExitApp()
                    Assert.True(WaitFor(Function() form.IsDisposed, 10))
                    tray.Dispose()

@@ -20,13 +20,16 @@ Public Module Ui
         Dim host As Control = Nothing
         Dim worker As New Thread(
             Sub()
-                SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
-                host = New Control()
-                host.CreateControl()
-                Dim closer As New System.Windows.Forms.Timer With {.Interval = 50}
-                AddHandler closer.Tick, AddressOf AnswerMessageBoxes
-                closer.Start()
-                ready.Set()
+                Try ' Without a display this fails; the tests then fail instead of waiting for ever.
+                    SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
+                    host = New Control()
+                    host.CreateControl()
+                    Dim closer As New System.Windows.Forms.Timer With {.Interval = 50}
+                    AddHandler closer.Tick, AddressOf AnswerMessageBoxes
+                    closer.Start()
+                Finally
+                    ready.Set()
+                End Try
                 Do ' TrayHelper.ExitApp ends the loop through Application.Exit; later tests need it again.
                     Application.Run()
                 Loop
