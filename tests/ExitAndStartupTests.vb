@@ -62,6 +62,14 @@ Public Class ExitAndStartupTests
         Assert.NotEqual("Update completed.", form.lblStatus.Text)
     End Sub
 
+    ''' <summary>
+    ''' The Update click reports how its update ended when it resumes, after the window has gone
+    ''' (after Application.Exit, only once the UI thread's loop runs again).
+    ''' </summary>
+    Private Shared Sub AssertUpdateErrorShown()
+        Assert.True(WaitFor(Function() Messages.Any(Function(m) m.StartsWith("Update error: ")), 10))
+    End Sub
+
     <Fact>
     Public Sub ExitAsksThenCancelsTheUpdateAndCloses()
         Using server As New FtpServer()
@@ -75,6 +83,7 @@ Public Class ExitAndStartupTests
                        form.btnExit.PerformClick()
                        AssertUpdateCancelled(form)
                    End Sub)
+            AssertUpdateErrorShown()
             Assert.Equal("Are you sure you want to exit?" & Environment.NewLine & "Any running update will be cancelled.", Messages(0))
         End Using
     End Sub
@@ -87,6 +96,7 @@ Public Class ExitAndStartupTests
                        form.Close()
                        AssertUpdateCancelled(form)
                    End Sub)
+            AssertUpdateErrorShown()
         End Using
     End Sub
 
