@@ -1,4 +1,3 @@
-Imports System.IO
 Imports Microsoft.Win32
 
 Public Class ExitAndStartupTests
@@ -44,10 +43,7 @@ Public Class ExitAndStartupTests
 
     ''' <summary>Opens the window on a served 2 GB sparse file and waits for its transfer to start.</summary>
     Private Shared Function StartLongUpdate(server As FtpServer) As MLFormsHome
-        server.AddFile("891X/big.bin")
-        Using big As New FileStream(Path.Combine(server.Root, "891X", "big.bin"), FileMode.Open)
-            big.SetLength(2048L * 1024 * 1024)
-        End Using
+        server.AddSparseFile("891X/big.bin", 2048L * 1024 * 1024)
         server.UseIni($"[Folder1]{vbLf}RemoteFolder=/891X{vbLf}LocalFolder=Downloads")
         Dim form As New MLFormsHome()
         form.Show()

@@ -62,6 +62,14 @@ Public Class FtpServer
         File.WriteAllText(target, text)
     End Sub
 
+    ''' <summary>A large file that takes no disk space on the server's side.</summary>
+    Public Sub AddSparseFile(relativePath As String, size As Long)
+        AddFile(relativePath)
+        Using big As New FileStream(Path.Combine(Root, relativePath), FileMode.Open)
+            big.SetLength(size)
+        End Using
+    End Sub
+
     ''' <summary>Writes the INI ([FTP] pointing here, then the given sections) and points iniFile at it.</summary>
     Public Function UseIni(sections As String, Optional ftp As String = Nothing) As String
         ApplicationHandler.iniFile = Path.Combine(Temp(), "891X.ini")

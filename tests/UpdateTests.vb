@@ -97,10 +97,7 @@ Public Class UpdateTests
     <Fact>
     Public Async Function CancelStopsTheTransferAndTheSync() As Task
         Using server As New FtpServer()
-            server.AddFile("one/big.bin")
-            Using big As New FileStream(Path.Combine(server.Root, "one", "big.bin"), FileMode.Open)
-                big.SetLength(800L * 1024 * 1024)
-            End Using
+            server.AddSparseFile("one/big.bin", 800L * 1024 * 1024)
             server.AddFile("two/x.txt")
             Dim second = FtpServer.Temp()
             server.UseIni(Folder(1, "/one", FtpServer.Temp()) & Folder(2, "/two", second))
