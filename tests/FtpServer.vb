@@ -30,6 +30,8 @@ Public Class FtpServer
             stub = "/usr/bin/python3"
         End If
         _server = Process.Start(New ProcessStartInfo(stub, args) With {.UseShellExecute = False, .RedirectStandardError = True})
+        ' pyftpdlib logs each command to stderr; drained, so a full pipe never stalls the server.
+        _server.BeginErrorReadLine()
         Dim deadline = DateTime.Now.AddSeconds(20)
         Do
             Try
@@ -71,11 +73,10 @@ Public Class FtpServer
     End Sub
 
     ''' <summary>Writes the INI ([FTP] pointing here, then the given sections) and points iniFile at it.</summary>
-    Public Function UseIni(sections As String, Optional ftp As String = Nothing) As String
+    Public Sub UseIni(sections As String, Optional ftp As String = Nothing)
         ApplicationHandler.iniFile = Path.Combine(Temp(), "891X.ini")
         File.WriteAllText(ApplicationHandler.iniFile, If(ftp, $"[FTP]{vbLf}Host=localhost{vbLf}Port={Port}") & vbLf & sections)
-        Return ApplicationHandler.iniFile
-    End Function
+    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         ApplicationHandler.iniFile = "891X.ini"
