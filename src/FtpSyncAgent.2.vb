@@ -48,8 +48,8 @@ Partial Public Class FtpSyncAgent
             ReportProgress(0, "", "Loading configuration...")
 
             Dim host As String = ReadIniValue(ApplicationHandler.iniFile, "FTP", "Host")
-            Dim user As String = FTP_USER
-            Dim password As String = FTP_PASSWORD
+            Dim user As String = ReadIniValue(ApplicationHandler.iniFile, "FTP", "User")
+            Dim password As String = ReadIniValue(ApplicationHandler.iniFile, "FTP", "Password")
             Dim portText As String = ReadIniValue(ApplicationHandler.iniFile, "FTP", "Port")
 
             Dim port As Integer = 21
@@ -192,7 +192,7 @@ Partial Public Class FtpSyncAgent
         script.AppendLine("open ftp://" &
                       EscapeWinScpPassword(user) &
                       ":" &
-                      EscapeWinScpPassword(password) &
+                      "%FTP_PASSWORD%" &
                       "@" &
                       ExtractHost(host) &
                       ":" &
@@ -213,7 +213,7 @@ Partial Public Class FtpSyncAgent
                           Text.Encoding.UTF8)
 
             Dim result As ProcessResult =
-        Await RunWinScpAsync(tempScript, "", Nothing)
+        Await RunWinScpAsync(tempScript, "", Nothing, password)
 
             If result.ExitCode <> 0 Then
                 Throw New ApplicationException(

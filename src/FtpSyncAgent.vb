@@ -40,8 +40,6 @@ Partial Public Class FtpSyncAgent
     Private _FailedItems As New List(Of String)
 
     Private Const FTP_HOST As String = "ftp://updates.example"
-    Private Const FTP_USER As String = "ftp_sync_user"
-    Private Const FTP_PASSWORD As String = "<FTP_PASSWORD>"
 
     Public Sub New()
         Dim baseDir As String = AppDomain.CurrentDomain.BaseDirectory
@@ -97,7 +95,7 @@ Partial Public Class FtpSyncAgent
             'Login
             lines.Add(
             "open ftp://" & user & ":" &
-            password & "@" & ExtractHost(host) &
+            "%FTP_PASSWORD%@" & ExtractHost(host) &
             ":" & port & " -explicit" &
             " -rawconfig=Counters\BaseReceived=0" &
             " -rawconfig=Counters\TotalTransfers=0" &
@@ -142,7 +140,8 @@ Partial Public Class FtpSyncAgent
 
                 End If
 
-            End Sub
+            End Sub,
+            password
         )
 
             If result.ExitCode <> 0 Then
@@ -199,7 +198,8 @@ Partial Public Class FtpSyncAgent
     Private Async Function RunWinScpAsync(
     scriptFile As String,
     Optional winScpLog As String = "",
-    Optional onLine As Action(Of String) = Nothing
+    Optional onLine As Action(Of String) = Nothing,
+    Optional password As String = ""
 ) As Task(Of FtpSyncAgent.ProcessResult)
 
         Dim result As Integer = -1
@@ -217,6 +217,8 @@ Partial Public Class FtpSyncAgent
             .RedirectStandardOutput = True
             .RedirectStandardError = True
             .CreateNoWindow = True
+            ' The script names %FTP_PASSWORD%, so the password is never written to the script file.
+            .EnvironmentVariables("FTP_PASSWORD") = EscapeWinScpPassword(password)
 
             .StandardOutputEncoding = Encoding.UTF8
             .StandardErrorEncoding = Encoding.UTF8

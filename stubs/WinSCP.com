@@ -6,6 +6,7 @@
 #   ls, pwd                                          (both contact the server)
 #   synchronize local "LOCAL" "REMOTE"               (new and changed files of REMOTE into LOCAL, deletes nothing)
 #   option ..., exit
+# %NAME% in a line is replaced by the environment variable NAME (the agent passes FTP_PASSWORD so).
 # Output goes to stdout and, with /log=FILE, into FILE too; exit 0 on success, 1 on any failure.
 set -u
 script="" log=""
@@ -59,7 +60,7 @@ while IFS= read -r line || [[ -n $line ]]; do
         exit) break ;;
         *) echo "Unknown command '${words[0]}'"; exit 1 ;;
     esac
-done < "$script"
+done < <(perl -pe 's/%([A-Za-z_]\w*)%/exists $ENV{$1} ? $ENV{$1} : $&/ge' "$script")
 # lftp runs from a copy named WinSCP, as the real client's process is named, so that
 # KillWinScpProcesses finds it (Mono names a process after its executable file).
 bin="${TMPDIR:-/tmp}/winscp-stand-in"

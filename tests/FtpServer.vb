@@ -13,7 +13,7 @@ Public Class FtpServer
     Private ReadOnly _server As Process
     Private ReadOnly _programFolder As String = Environment.CurrentDirectory
 
-    ''' <param name="password">When given, the server's account takes this password instead of the embedded one.</param>
+    ''' <param name="password">When given, the server's account takes this password instead of the shipped INI's.</param>
     ''' <param name="listenPort">0 takes a free port.</param>
     Public Sub New(Optional password As String = Nothing, Optional listenPort As Integer = 0)
         Dim listener As New TcpListener(IPAddress.Loopback, listenPort)
@@ -75,7 +75,7 @@ Public Class FtpServer
     ''' <summary>Writes the INI ([FTP] pointing here, then the given sections) and points iniFile at it.</summary>
     Public Sub UseIni(sections As String, Optional ftp As String = Nothing)
         ApplicationHandler.iniFile = Path.Combine(Temp(), "891X.ini")
-        File.WriteAllText(ApplicationHandler.iniFile, If(ftp, $"[FTP]{vbLf}Host=localhost{vbLf}Port={Port}") & vbLf & sections)
+        File.WriteAllText(ApplicationHandler.iniFile, If(ftp, $"[FTP]{vbLf}Host=localhost{vbLf}Port={Port}{vbLf}User=ftp_sync_user{vbLf}Password=<FTP_PASSWORD>") & vbLf & sections)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

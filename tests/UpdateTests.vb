@@ -74,6 +74,11 @@ Public Class UpdateTests
             ex = Await Assert.ThrowsAsync(Of ApplicationException)(Function() New FtpSyncAgent().SyncOnlyAsync())
             Assert.Equal("FTP Host missing in INI.", ex.Message)
 
+            ' The account is read from the INI; none is built in.
+            server.UseIni(Folder(1, "/891X", FtpServer.Temp()), $"[FTP]{vbLf}Host=localhost{vbLf}Port={server.Port}")
+            ex = Await Assert.ThrowsAsync(Of ApplicationException)(Function() New FtpSyncAgent().SyncOnlyAsync())
+            Assert.Equal("FTP User missing in INI.", ex.Message)
+
             server.UseIni(Folder(2, "/891X", FtpServer.Temp()))
             ex = Await Assert.ThrowsAsync(Of ApplicationException)(Function() New FtpSyncAgent().SyncOnlyAsync())
             Assert.Equal("No Folder sections found in INI.", ex.Message)
@@ -87,10 +92,13 @@ Public Class UpdateTests
                 File.Move(winScp & ".aside", winScp)
             End Try
         End Using
-        Using server As New FtpServer("not-the-embedded-one")
+        Using server As New FtpServer("not-the-shipped-one")
             server.UseIni(Folder(1, "/891X", FtpServer.Temp()))
             Dim ex = Await Assert.ThrowsAsync(Of ApplicationException)(Function() New FtpSyncAgent().SyncOnlyAsync())
             Assert.StartsWith("WinSCP FTP connection failed.", ex.Message)
+            server.AddFile("891X/a.txt")
+            server.UseIni(Folder(1, "/891X", FtpServer.Temp()), $"[FTP]{vbLf}Host=localhost{vbLf}Port={server.Port}{vbLf}User=ftp_sync_user{vbLf}Password=not-the-shipped-one")
+            Await New FtpSyncAgent().SyncOnlyAsync()
         End Using
     End Function
 
@@ -126,7 +134,7 @@ Public Class UpdateTests
             server.UseIni("; [Folder1] comments are skipped" & vbLf &
                           "[folder1]" & vbLf & "# RemoteFolder=/wrong" & vbLf & "remotefolder=\one\" & vbLf & "LOCALFOLDER=" & locals(1) & vbLf &
                           Folder(2, "two", " ") & Folder(3, "three/", locals(3)) & Folder(5, "/one", locals(4)),
-                          $"[ftp]{vbLf}; Host=wrong{vbLf}HOST=localhost{vbLf}port={server.Port}")
+                          $"[ftp]{vbLf}; Host=wrong{vbLf}HOST=localhost{vbLf}port={server.Port}{vbLf}user=ftp_sync_user{vbLf}PASSWORD=<FTP_PASSWORD>")
             Await New FtpSyncAgent().SyncOnlyAsync()
             Assert.True(File.Exists(Path.Combine(locals(1), "1.txt")))
             Assert.True(File.Exists(Path.Combine(locals(3), "3.txt")))
