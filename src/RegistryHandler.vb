@@ -346,14 +346,29 @@ Public NotInheritable Class RegistryHandler
             If Registry Is Nothing Then Return
             SW.WriteLine("[" & DisplayPath & "]")
             For Each Value_Name As String In Registry.GetValueNames()
-                Dim Value As Object = Registry.GetValue(Value_Name)
+                ' An expandable string is read as stored, so its %NAME% references are exported.
+                Dim Value As Object = Registry.GetValue(Value_Name, Nothing, RegistryValueOptions.DoNotExpandEnvironmentNames)
                 If Value Is Nothing Then Continue For
+                Dim Kind As RegistryValueKind = Registry.GetValueKind(Value_Name)
                 ' An empty value name is the key's default value, which a .reg file writes as @.
                 Dim Name As String = If(String.IsNullOrEmpty(Value_Name), "@", """" & Value_Name & """")
                 Dim Data As String
-                If TypeOf Value Is Integer OrElse TypeOf Value Is Long Then
-                    ' An Integer is written as 8 hex digits, so 255 becomes dword:000000ff.
-                    Data = "dword:" & Convert.ToInt64(Value).ToString("x8")
+                If Kind = RegistryValueKind.DWord Then
+                    ' A DWORD is written as its 8 hex digits, so 255 becomes dword:000000ff and -1
+                    ' dword:ffffffff.
+                    Data = "dword:" & CInt(Value).ToString("x8")
+                ElseIf Kind <> RegistryValueKind.String Then
+                    ' Other kinds are written as their bytes: hex: for binary, hex(2): for an
+                    ' expandable string, hex(7): for a multi-string and hex(b): for a QWORD, the
+                    ' strings in UTF-16 with their terminating nulls.
+                    Dim Bytes As Byte()
+                    Select Case Kind
+                        Case RegistryValueKind.QWord : Bytes = BitConverter.GetBytes(CLng(Value))
+                        Case RegistryValueKind.MultiString : Bytes = System.Text.Encoding.Unicode.GetBytes(String.Join(vbNullChar, DirectCast(Value, String())) & vbNullChar & vbNullChar)
+                        Case RegistryValueKind.ExpandString : Bytes = System.Text.Encoding.Unicode.GetBytes(CStr(Value) & vbNullChar)
+                        Case Else : Bytes = DirectCast(Value, Byte())
+                    End Select
+                    Data = If(Kind = RegistryValueKind.Binary, "hex:", "hex(" & CInt(Kind).ToString("x") & "):") & BitConverter.ToString(Bytes).Replace("-", ",").ToLowerInvariant()
                 Else
                     ' Backslashes must be doubled before quotes are escaped, or the backslash
                     ' added for each quote would be doubled again. For example, C:\a"b is written

@@ -2,6 +2,7 @@ Imports System.IO
 Imports System.IO.Compression
 Imports System.Net
 Imports System.Reflection
+Imports Microsoft.Win32
 
 Public Class RegistryHandlerTests
     Implements IDisposable
@@ -66,6 +67,13 @@ Public Class RegistryHandlerTests
         RegistryHandler.RegSetString(Area, "path", "C:\a""b")
         RegistryHandler.RegSetInt(Area, "count", 255)
         RegistryHandler.RegSetString(Area & "\child", "name", "child")
+        RegistryHandler.RegSetInt(Area, "negative", -1)
+        RegistryHandler.RegSet(Area, "binary", New Byte() {1, 2, 255})
+        RegistryHandler.RegSet(Area, "multi", {"a", "b"})
+        Using key = Registry.CurrentUser.CreateSubKey("Software\ZENVETRO\" & Area)
+            key.SetValue("qword", 5000000000L, RegistryValueKind.QWord)
+            key.SetValue("expand", "%A%", RegistryValueKind.ExpandString)
+        End Using
         Dim file = Path.Combine(FtpServer.Temp(), "out", "area.reg")
         Assert.True(RegistryHandler.RegExport(Area, file))
         Dim bytes = IO.File.ReadAllBytes(file)
@@ -75,12 +83,25 @@ Public Class RegistryHandlerTests
         Assert.Equal("Windows Registry Editor Version 5.00", lines(0))
         Assert.Contains("""path""=""C:\\a\""b""", lines)
         Assert.Contains("""count""=dword:000000ff", lines)
+        Assert.Contains("""negative""=dword:ffffffff", lines)
+        Assert.Contains("""qword""=hex(b):00,f2,05,2a,01,00,00,00", lines)
+        Assert.Contains("""binary""=hex:01,02,ff", lines)
+        Assert.Contains("""multi""=hex(7):61,00,00,00,62,00,00,00,00,00", lines)
+        Assert.Contains("""expand""=hex(2):25,00,41,00,25,00,00,00", lines)
         Assert.InRange(Array.IndexOf(lines, section), 1, Array.IndexOf(lines, section.TrimEnd("]"c) & "\child]") - 1)
 
         RegistryHandler.RegDeletePath(Area)
         Assert.True(RegistryHandler.RegImport(file), RegistryHandler.LastError)
         Assert.Equal("C:\a""b", RegistryHandler.RegGetString(Area, "path"))
         Assert.Equal(255, RegistryHandler.RegGetInt(Area, "count"))
+        Assert.Equal(-1, RegistryHandler.RegGetInt(Area, "negative"))
+        Assert.Equal(5000000000L, RegistryHandler.RegGetLong(Area, "qword"))
+        Assert.Equal(New Byte() {1, 2, 255}, CType(RegistryHandler.RegGet(Area, "binary"), Byte()))
+        Assert.Equal({"a", "b"}, CType(RegistryHandler.RegGet(Area, "multi"), String()))
+        Using key = Registry.CurrentUser.OpenSubKey("Software\ZENVETRO\" & Area)
+            Assert.Equal(RegistryValueKind.ExpandString, key.GetValueKind("expand"))
+            Assert.Equal("%A%", key.GetValue("expand", Nothing, RegistryValueOptions.DoNotExpandEnvironmentNames))
+        End Using
         Assert.Equal("child", RegistryHandler.RegGetString(Area & "\child", "name"))
 
         Assert.False(RegistryHandler.RegImport(file & ".missing"))

@@ -2,7 +2,8 @@
 ' Only "reg import FILE": it reads a .reg file as RegExport writes it (UTF-16 with a byte order mark,
 ' the "Windows Registry Editor Version 5.00" header, [HKEY_CURRENT_USER\...] and
 ' [HKEY_LOCAL_MACHINE\...] sections, "name"="text" with \\ and \" escapes, "name"=dword:xxxxxxxx,
-' @ for the default value) and writes it through Microsoft.Win32.Registry.
+' "name"=hex:.., hex(2):.., hex(7):.. and hex(b):.., @ for the default value) and writes it through
+' Microsoft.Win32.Registry.
 ' Exit code 0 on success; 1 with a message on stderr otherwise.
 Imports System.IO
 Imports System.Text.RegularExpressions
@@ -10,7 +11,7 @@ Imports Microsoft.Win32
 
 Module RegStandIn
 
-    Private ReadOnly ValueLine As New Regex("^(?:@|""(?<name>(?:[^""\\]|\\.)*)"")=(?:dword:(?<dword>[0-9a-fA-F]{1,8})|""(?<text>(?:[^""\\]|\\.)*)"")$")
+    Private ReadOnly ValueLine As New Regex("^(?:@|""(?<name>(?:[^""\\]|\\.)*)"")=(?:dword:(?<dword>[0-9a-fA-F]{1,8})|hex(?:\((?<kind>[0-9a-fA-F]+)\))?:(?<hex>(?:[0-9a-fA-F]{2},?)*)|""(?<text>(?:[^""\\]|\\.)*)"")$")
 
     Function Main(args As String()) As Integer
         If args.Length <> 2 OrElse Not args(0).Equals("import", StringComparison.OrdinalIgnoreCase) Then
@@ -34,7 +35,10 @@ Module RegStandIn
                 If key Is Nothing OrElse Not m.Success Then Throw New InvalidDataException("Unsupported line: " & line)
                 Dim name = Unescape(m.Groups("name").Value)
                 If m.Groups("dword").Success Then
-                    key.SetValue(name, CInt(Convert.ToUInt32(m.Groups("dword").Value, 16)), RegistryValueKind.DWord)
+                    key.SetValue(name, Convert.ToInt32(m.Groups("dword").Value, 16), RegistryValueKind.DWord)
+                ElseIf m.Groups("hex").Success Then
+                    SetBytes(key, name, If(m.Groups("kind").Success, Convert.ToInt32(m.Groups("kind").Value, 16), 3),
+                             m.Groups("hex").Value.Split({","c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(b) Convert.ToByte(b, 16)).ToArray())
                 Else
                     key.SetValue(name, Unescape(m.Groups("text").Value), RegistryValueKind.String)
                 End If
@@ -60,6 +64,19 @@ Module RegStandIn
         End Select
         Return If(split < 0, root, root.CreateSubKey(path.Substring(split + 1)))
     End Function
+
+    ' hex: is binary, hex(2): an expandable string, hex(7): a multi-string and hex(b): a QWORD;
+    ' strings are UTF-16 with terminating nulls.
+    Private Sub SetBytes(key As RegistryKey, name As String, kind As Integer, bytes As Byte())
+        Dim text = System.Text.Encoding.Unicode.GetString(bytes).TrimEnd(ChrW(0))
+        Select Case kind
+            Case 2 : key.SetValue(name, text, RegistryValueKind.ExpandString)
+            Case 7 : key.SetValue(name, If(text = "", New String() {}, text.Split(ChrW(0))), RegistryValueKind.MultiString)
+            Case &HB : key.SetValue(name, BitConverter.ToInt64(bytes, 0), RegistryValueKind.QWord)
+            Case 3 : key.SetValue(name, bytes, RegistryValueKind.Binary)
+            Case Else : Throw New InvalidDataException("Unsupported value type: hex(" & kind.ToString("x") & ")")
+        End Select
+    End Sub
 
     Private Function Unescape(text As String) As String
         Return Regex.Replace(text, "\\(.)", "$1")
