@@ -46,6 +46,8 @@ Module StartModule
 
         RegisterJsonMimeTypes()
         ApplicationHandler.App_Start()
+        ' Keeps the mutex, and with it the single-instance check, alive until the window closes.
+        GC.KeepAlive(AppMutex)
 
     End Sub
 
