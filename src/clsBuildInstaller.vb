@@ -76,10 +76,20 @@ Public Class clsBuildInstaller
         sedContent.AppendLine("TargetName=" & output)
         sedContent.AppendLine()
         sedContent.AppendLine("[SourceFiles]")
-        sedContent.AppendLine("SourceFiles0=" & projectfolder)
+        sedContent.AppendLine("SourceFiles0=" & projectfolder & Path.DirectorySeparatorChar)
         sedContent.AppendLine()
         sedContent.AppendLine("[SourceFiles0]")
-        sedContent.AppendLine("SourceFiles0=.")
+        ' IExpress packs only the files listed here, each named by its FILEn entry under [Strings].
+        ' It packs no folders, so only the build folder's top-level files are listed.
+        Dim packedFiles() As String = Directory.GetFiles(projectfolder)
+        For index As Integer = 0 To packedFiles.Length - 1
+            sedContent.AppendLine("%FILE" & index & "%=")
+        Next
+        sedContent.AppendLine()
+        sedContent.AppendLine("[Strings]")
+        For index As Integer = 0 To packedFiles.Length - 1
+            sedContent.AppendLine("FILE" & index & "=""" & Path.GetFileName(packedFiles(index)) & """")
+        Next
 
 
         File.WriteAllText(sedPath, sedContent.ToString(), System.Text.Encoding.Default)

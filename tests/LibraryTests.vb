@@ -113,7 +113,7 @@ End Class
 Public Class LibraryPartTests
 
     <Fact>
-    Public Sub BuildInstallerPacksTheProgramFolder()
+    Public Sub BuildInstallerPacksTheProgramFiles()
         Dim baseDir = AppDomain.CurrentDomain.BaseDirectory
         Dim setup = Path.GetFullPath(Path.Combine(baseDir, "..", "POLO_SETUP.exe"))
         File.WriteAllText(Path.Combine(baseDir, "POLO_SETUP.exe"), "earlier build")
@@ -123,7 +123,7 @@ Public Class LibraryPartTests
         Using package = ZipFile.OpenRead(setup)
             Dim names = package.Entries.Select(Function(e) e.FullName).ToList()
             Assert.Contains("PellaLio.exe", names)
-            Assert.Contains("Asset/Downloads.xml", names)
+            Assert.Contains("891X.ini", names)
             Assert.DoesNotContain("POLO_SETUP.exe", names)
             Using reader As New StreamReader(package.GetEntry("INSTALL.bat").Open())
                 Dim bat = reader.ReadToEnd().Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)
