@@ -394,24 +394,25 @@ Public NotInheritable Class RegistryHandler
                 LastError = "Registry file not found."
                 Return False
             End If
-            Dim Process As New Process()
-            Process.StartInfo.FileName = "reg.exe"
-            ' The file name is quoted so a path with spaces reaches reg.exe as one argument.
-            Process.StartInfo.Arguments = "import """ & FileName & """"
-            Process.StartInfo.UseShellExecute = False
-            Process.StartInfo.CreateNoWindow = True
-            Process.StartInfo.RedirectStandardOutput = True
-            Process.StartInfo.RedirectStandardError = True
-            Process.Start()
-            ' Standard error is read to its end before waiting. On a non-zero exit code, that text
-            ' becomes LastError.
-            Dim Registry_Error As String = Process.StandardError.ReadToEnd()
-            Process.WaitForExit()
-            If Process.ExitCode <> 0 Then
-                LastError = Registry_Error
-                Return False
-            End If
-            Return True
+            Using Process As New Process()
+                Process.StartInfo.FileName = "reg.exe"
+                ' The file name is quoted so a path with spaces reaches reg.exe as one argument.
+                Process.StartInfo.Arguments = "import """ & FileName & """"
+                Process.StartInfo.UseShellExecute = False
+                Process.StartInfo.CreateNoWindow = True
+                Process.StartInfo.RedirectStandardOutput = True
+                Process.StartInfo.RedirectStandardError = True
+                Process.Start()
+                ' Standard error is read to its end before waiting. On a non-zero exit code, that text
+                ' becomes LastError.
+                Dim Registry_Error As String = Process.StandardError.ReadToEnd()
+                Process.WaitForExit()
+                If Process.ExitCode <> 0 Then
+                    LastError = Registry_Error
+                    Return False
+                End If
+                Return True
+            End Using
         Catch ex As Exception
             SetError(ex)
             Return False

@@ -106,6 +106,7 @@ Public Class clsBuildInstaller
         ' The wait must finish before the build folder is deleted and before the output file is
         ' checked.
         proc.WaitForExit()
+        proc.Dispose()
 
         'CLEAN UP BUILD FOLDER
         Try
