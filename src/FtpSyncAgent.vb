@@ -527,7 +527,9 @@ Partial Public Class FtpSyncAgent
             result = "/" & result
         End If
 
-        Return result.TrimEnd("/"c)
+        ' The root keeps its slash; any other path loses its trailing ones.
+        result = result.TrimEnd("/"c)
+        Return If(result = "", "/", result)
     End Function
 
     Private Function ExtractHost(ftpHost As String) As String
@@ -543,7 +545,9 @@ Partial Public Class FtpSyncAgent
             "ftp://"
         )
 
-        Return result.TrimEnd("/"c)
+        ' The root keeps its slash; any other path loses its trailing ones.
+        result = result.TrimEnd("/"c)
+        Return If(result = "", "/", result)
     End Function
 
     Private Function RemovePrefixCaseInsensitive(value As String, prefix As String) As String
