@@ -545,9 +545,7 @@ Partial Public Class FtpSyncAgent
             "ftp://"
         )
 
-        ' The root keeps its slash; any other path loses its trailing ones.
-        result = result.TrimEnd("/"c)
-        Return If(result = "", "/", result)
+        Return result.TrimEnd("/"c)
     End Function
 
     Private Function RemovePrefixCaseInsensitive(value As String, prefix As String) As String
