@@ -7,15 +7,15 @@ Module StartModule
 
     <STAThread()>
     Sub Main()
-        Dim bResult As Boolean
+        Dim bCreatedNew As Boolean
 
         ' Global error handler
         AddHandler System.Windows.Forms.Application.ThreadException, AddressOf App_ThreadException
         AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf App_CurrentDomainUnhandledException
-        ' bResult is False when another process already owns this mutex name.
-        Dim AppMutex As New System.Threading.Mutex(True, "MyUniqueAppMutexName", bResult)
+        ' bCreatedNew is False when another process already owns this mutex name.
+        Dim AppMutex As New System.Threading.Mutex(True, "MyUniqueAppMutexName", bCreatedNew)
 
-        If Not bResult Then
+        If Not bCreatedNew Then
             Dim currentProcess As Process = Process.GetCurrentProcess()
             ' Instances are matched by process name only.
             Dim processes() As Process = Process.GetProcessesByName(currentProcess.ProcessName)
@@ -23,7 +23,7 @@ Module StartModule
             For Each proc As Process In processes
                 If proc.Id <> currentProcess.Id Then
                     If proc.MainWindowHandle <> IntPtr.Zero Then
-                        ShowWindow(proc.MainWindowHandle, 9)
+                        ShowWindow(proc.MainWindowHandle, SW_RESTORE)
                         SetForegroundWindow(proc.MainWindowHandle)
                     End If
                     ' Only the first other instance is checked, even if it has no window.
