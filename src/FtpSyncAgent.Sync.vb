@@ -3,10 +3,6 @@ Imports System.Threading
 Partial Public Class FtpSyncAgent
 
 
-#Region "EMBEDDED FTP CREDENTIALS HERE"
-#End Region
-
-
 #Region "PUBLIC EVENTS"
 
 #End Region

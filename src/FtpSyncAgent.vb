@@ -55,7 +55,7 @@ Partial Public Class FtpSyncAgent
     user As String,
     password As String,
     port As Integer,
-    mapping As FtpSyncAgent.FolderMapping
+    mapping As FolderMapping
 ) As Task
 
         Dim localFolder As String =
@@ -69,9 +69,6 @@ Partial Public Class FtpSyncAgent
 
         Dim winScpLog As String =
         Path.GetTempFileName() & ".$.$.log"
-
-        Dim account As String =
-        user & ":" & password
 
 
         Try
@@ -122,7 +119,7 @@ Partial Public Class FtpSyncAgent
             Encoding.UTF8
         )
 
-            Dim result As FtpSyncAgent.ProcessResult =
+            Dim result As ProcessResult =
             Await RunWinScpAsync(
             script,
             winScpLog,
@@ -200,7 +197,7 @@ Partial Public Class FtpSyncAgent
     Optional winScpLog As String = "",
     Optional onLine As Action(Of String) = Nothing,
     Optional password As String = ""
-) As Task(Of FtpSyncAgent.ProcessResult)
+) As Task(Of ProcessResult)
 
         Dim result As Integer = -1
 
@@ -310,7 +307,7 @@ Partial Public Class FtpSyncAgent
         output.ToString()
     )
 
-        Return New FtpSyncAgent.ProcessResult With {
+        Return New ProcessResult With {
         .ExitCode = result,
         .Output = output.ToString()
     }
@@ -592,8 +589,8 @@ Partial Public Class FtpSyncAgent
         End If
 
         Dim raw As Double =
-            CDbl(_ProcessedFiles) /
-            CDbl(_TotalFiles) * 100.0
+            _ProcessedFiles /
+            _TotalFiles * 100.0
 
         If raw < 0 Then
             raw = 0
