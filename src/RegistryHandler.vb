@@ -60,16 +60,16 @@ Public NotInheritable Class RegistryHandler
                 Return False
             End If
 
-            Using Registry As RegistryKey = GetBaseKey(Machine)
+            Using BaseKey As RegistryKey = GetBaseKey(Machine)
                 ' This creates any missing keys along the path and opens the last one for writing.
-                Using Registry_Object As RegistryKey = Registry.CreateSubKey(GetPath(Path), True)
-                    If Registry_Object Is Nothing Then
+                Using SubKey As RegistryKey = BaseKey.CreateSubKey(GetPath(Path), True)
+                    If SubKey Is Nothing Then
                         LastError = "Unable to open Registry path."
                         Return False
                     End If
                     ' SetValue picks the kind from the .NET type: an Integer becomes a DWORD, a
                     ' String becomes a string value, and other types are stored as their text.
-                    Registry_Object.SetValue(Key, Value)
+                    SubKey.SetValue(Key, Value)
                 End Using
             End Using
             Return True
@@ -81,17 +81,15 @@ Public NotInheritable Class RegistryHandler
 
 
     Public Shared Function RegGet(ByVal Path As String, ByVal Key As String, Optional ByVal DefaultValue As Object = Nothing, Optional ByVal Machine As Boolean = False) As Object
-        Dim Value As Object
         Try
             ClearError()
 
-            Using Registry As RegistryKey = GetBaseKey(Machine)
-                Using Registry_Object As RegistryKey = Registry.OpenSubKey(GetPath(Path), False)
+            Using BaseKey As RegistryKey = GetBaseKey(Machine)
+                Using SubKey As RegistryKey = BaseKey.OpenSubKey(GetPath(Path), False)
                     ' A missing path returns the default without setting LastError.
-                    If Registry_Object Is Nothing Then Return DefaultValue
+                    If SubKey Is Nothing Then Return DefaultValue
                     ' The default is also returned when the path exists but the value does not.
-                    Value = Registry_Object.GetValue(Key, DefaultValue)
-                    Return Value
+                    Return SubKey.GetValue(Key, DefaultValue)
                 End Using
             End Using
         Catch ex As Exception
@@ -207,8 +205,8 @@ Public NotInheritable Class RegistryHandler
     Public Shared Function RegExists(ByVal Path As String, ByVal Key As String, Optional ByVal Machine As Boolean = False) As Boolean
         Try
             ClearError()
-            Using Registry As RegistryKey = GetBaseKey(Machine)
-                Using SubKey As RegistryKey = Registry.OpenSubKey(GetPath(Path), False)
+            Using BaseKey As RegistryKey = GetBaseKey(Machine)
+                Using SubKey As RegistryKey = BaseKey.OpenSubKey(GetPath(Path), False)
                     If SubKey Is Nothing Then Return False
                     ' Any stored data counts as present, including an empty string or zero.
                     Return SubKey.GetValue(Key, Nothing) IsNot Nothing
@@ -223,8 +221,8 @@ Public NotInheritable Class RegistryHandler
     Public Shared Function RegPathExists(ByVal Path As String, Optional ByVal Machine As Boolean = False) As Boolean
         Try
             ClearError()
-            Using Registry As RegistryKey = GetBaseKey(Machine)
-                Using SubKey As RegistryKey = Registry.OpenSubKey(GetPath(Path), False)
+            Using BaseKey As RegistryKey = GetBaseKey(Machine)
+                Using SubKey As RegistryKey = BaseKey.OpenSubKey(GetPath(Path), False)
                     Return SubKey IsNot Nothing
                 End Using
             End Using
@@ -238,8 +236,8 @@ Public NotInheritable Class RegistryHandler
         Try
             ClearError()
 
-            Using Registry As RegistryKey = GetBaseKey(Machine)
-                Using SubKey As RegistryKey = Registry.OpenSubKey(GetPath(Path), True)
+            Using BaseKey As RegistryKey = GetBaseKey(Machine)
+                Using SubKey As RegistryKey = BaseKey.OpenSubKey(GetPath(Path), True)
                     ' A missing path counts as success, because there is nothing to delete.
                     If SubKey Is Nothing Then Return True
                     ' A value that does not exist is ignored rather than raising an error.
@@ -261,10 +259,10 @@ Public NotInheritable Class RegistryHandler
                 LastError = "Root path cannot be deleted."
                 Return False
             End If
-            Using Registry As RegistryKey = GetBaseKey(Machine)
+            Using BaseKey As RegistryKey = GetBaseKey(Machine)
                 ' This removes the key and all of its subkeys. A path that does not exist is not
                 ' treated as an error.
-                Registry.DeleteSubKeyTree(GetPath(Path), False)
+                BaseKey.DeleteSubKeyTree(GetPath(Path), False)
             End Using
             Return True
         Catch ex As Exception
@@ -280,8 +278,8 @@ Public NotInheritable Class RegistryHandler
     Public Shared Function RegGetValues(ByVal Path As String, Optional ByVal Machine As Boolean = False) As String()
         Try
             ClearError()
-            Using Registry As RegistryKey = GetBaseKey(Machine)
-                Using SubKey As RegistryKey = Registry.OpenSubKey(GetPath(Path), False)
+            Using BaseKey As RegistryKey = GetBaseKey(Machine)
+                Using SubKey As RegistryKey = BaseKey.OpenSubKey(GetPath(Path), False)
                     ' A missing path gives an empty array, not Nothing.
                     If SubKey Is Nothing Then Return New String() {}
                     Return SubKey.GetValueNames()
@@ -296,8 +294,8 @@ Public NotInheritable Class RegistryHandler
     Public Shared Function RegGetSubPaths(ByVal Path As String, Optional ByVal Machine As Boolean = False) As String()
         Try
             ClearError()
-            Using Registry As RegistryKey = GetBaseKey(Machine)
-                Using SubKey As RegistryKey = Registry.OpenSubKey(GetPath(Path), False)
+            Using BaseKey As RegistryKey = GetBaseKey(Machine)
+                Using SubKey As RegistryKey = BaseKey.OpenSubKey(GetPath(Path), False)
                     ' A missing path gives an empty array, not Nothing.
                     If SubKey Is Nothing Then Return New String() {}
                     Return SubKey.GetSubKeyNames()
@@ -340,16 +338,16 @@ Public NotInheritable Class RegistryHandler
     End Function
 
     Private Shared Sub ExportKey(ByVal BaseKey As RegistryKey, ByVal RegistryPath As String, ByVal DisplayPath As String, ByVal SW As IO.StreamWriter)
-        Using Registry As RegistryKey = BaseKey.OpenSubKey(RegistryPath, False)
+        Using SubKey As RegistryKey = BaseKey.OpenSubKey(RegistryPath, False)
             ' If the key is missing, nothing is written for it, though the file header has already
             ' been written.
-            If Registry Is Nothing Then Return
+            If SubKey Is Nothing Then Return
             SW.WriteLine("[" & DisplayPath & "]")
-            For Each Value_Name As String In Registry.GetValueNames()
+            For Each Value_Name As String In SubKey.GetValueNames()
                 ' An expandable string is read as stored, so its %NAME% references are exported.
-                Dim Value As Object = Registry.GetValue(Value_Name, Nothing, RegistryValueOptions.DoNotExpandEnvironmentNames)
+                Dim Value As Object = SubKey.GetValue(Value_Name, Nothing, RegistryValueOptions.DoNotExpandEnvironmentNames)
                 If Value Is Nothing Then Continue For
-                Dim Kind As RegistryValueKind = Registry.GetValueKind(Value_Name)
+                Dim Kind As RegistryValueKind = SubKey.GetValueKind(Value_Name)
                 ' An empty value name is the key's default value, which a .reg file writes as @.
                 Dim Name As String = If(String.IsNullOrEmpty(Value_Name), "@", """" & Value_Name & """")
                 Dim Data As String
@@ -380,7 +378,7 @@ Public NotInheritable Class RegistryHandler
             SW.WriteLine()
             ' Subkeys are written depth-first after the parent's values, so each section follows
             ' its parent's section.
-            For Each SubKeyName As String In Registry.GetSubKeyNames()
+            For Each SubKeyName As String In SubKey.GetSubKeyNames()
                 ExportKey(BaseKey, RegistryPath & "\" & SubKeyName, DisplayPath & "\" & SubKeyName, SW)
             Next
         End Using
@@ -394,20 +392,20 @@ Public NotInheritable Class RegistryHandler
                 LastError = "Registry file not found."
                 Return False
             End If
-            Using Process As New Process()
-                Process.StartInfo.FileName = "reg.exe"
+            Using RegProcess As New Process()
+                RegProcess.StartInfo.FileName = "reg.exe"
                 ' The file name is quoted so a path with spaces reaches reg.exe as one argument.
-                Process.StartInfo.Arguments = "import """ & FileName & """"
-                Process.StartInfo.UseShellExecute = False
-                Process.StartInfo.CreateNoWindow = True
-                Process.StartInfo.RedirectStandardOutput = True
-                Process.StartInfo.RedirectStandardError = True
-                Process.Start()
+                RegProcess.StartInfo.Arguments = "import """ & FileName & """"
+                RegProcess.StartInfo.UseShellExecute = False
+                RegProcess.StartInfo.CreateNoWindow = True
+                RegProcess.StartInfo.RedirectStandardOutput = True
+                RegProcess.StartInfo.RedirectStandardError = True
+                RegProcess.Start()
                 ' Standard error is read to its end before waiting. On a non-zero exit code, that text
                 ' becomes LastError.
-                Dim Registry_Error As String = Process.StandardError.ReadToEnd()
-                Process.WaitForExit()
-                If Process.ExitCode <> 0 Then
+                Dim Registry_Error As String = RegProcess.StandardError.ReadToEnd()
+                RegProcess.WaitForExit()
+                If RegProcess.ExitCode <> 0 Then
                     LastError = Registry_Error
                     Return False
                 End If
