@@ -4,15 +4,15 @@ Imports System.IO
 Public Class clsBuildInstaller
     Public Shared Sub BuildInstaller()
         Dim sedPath As String
-        Dim infPath As String
+        Dim batPath As String
         Dim proc As Process
         Dim psi As ProcessStartInfo
         Dim sourceFolder As String
         Dim parentFolder As String
         Dim projectfolder As String
         Dim sedContent As StringBuilder
-        Dim infContent As StringBuilder
-        sourceFolder = Path.Combine(New String() {System.AppDomain.CurrentDomain.BaseDirectory})
+        Dim batContent As StringBuilder
+        sourceFolder = AppDomain.CurrentDomain.BaseDirectory
         ' Example: a base directory of C:\App\bin\Debug\ gives C:\App\bin, so the setup is written
         ' two levels above the running program.
         parentFolder = Directory.GetParent(sourceFolder).Parent.FullName
@@ -32,24 +32,24 @@ Public Class clsBuildInstaller
 
 
         '==========Create INSTALL BATCH FILE ============
-        infPath = Path.Combine(projectfolder, "INSTALL.bat")
+        batPath = Path.Combine(projectfolder, "INSTALL.bat")
 
-        infContent = New StringBuilder()
-        infContent.AppendLine("@echo off")
-        infContent.AppendLine("if not exist ""C:\ZENVETRO\POLO"" mkdir ""C:\ZENVETRO\POLO""")
+        batContent = New StringBuilder()
+        batContent.AppendLine("@echo off")
+        batContent.AppendLine("if not exist ""C:\ZENVETRO\POLO"" mkdir ""C:\ZENVETRO\POLO""")
         ' %~dp0 is the folder holding this batch file, which is the extraction folder. /E copies
         ' all subfolders, /Y overwrites without asking, and /H and /R also copy and replace hidden
         ' and read-only files.
-        infContent.AppendLine("xcopy ""%~dp0*"" ""C:\ZENVETRO\POLO\"" /E /I /Y /H /R")
-        infContent.AppendLine("powershell -NoProfile -ExecutionPolicy Bypass -Command ""$s=(New-Object -ComObject WScript.Shell).CreateShortcut([Environment]::GetFolderPath('Desktop')+'\POLO.lnk');$s.TargetPath='C:\ZENVETRO\POLO\POLO.exe';$s.WorkingDirectory='C:\ZENVETRO\POLO';$s.Save()""")
+        batContent.AppendLine("xcopy ""%~dp0*"" ""C:\ZENVETRO\POLO\"" /E /I /Y /H /R")
+        batContent.AppendLine("powershell -NoProfile -ExecutionPolicy Bypass -Command ""$s=(New-Object -ComObject WScript.Shell).CreateShortcut([Environment]::GetFolderPath('Desktop')+'\POLO.lnk');$s.TargetPath='C:\ZENVETRO\POLO\POLO.exe';$s.WorkingDirectory='C:\ZENVETRO\POLO';$s.Save()""")
         ' The empty quoted argument is the window title; without it, start would read the quoted
         ' program path as the title.
-        infContent.AppendLine("start """" ""C:\ZENVETRO\POLO\POLO.exe""")
-        infContent.AppendLine("exit")
+        batContent.AppendLine("start """" ""C:\ZENVETRO\POLO\POLO.exe""")
+        batContent.AppendLine("exit")
 
         ' ASCII writes no byte order mark, so cmd does not read a mark as part of the first
         ' command. Any non-ASCII character becomes "?".
-        File.WriteAllText(infPath, infContent.ToString(), System.Text.Encoding.ASCII)
+        File.WriteAllText(batPath, batContent.ToString(), System.Text.Encoding.ASCII)
         '=======================================================
 
         '==========Create SED INF FILE ============
