@@ -9,7 +9,7 @@ Partial Public Class MLFormsHome
     Private _LastSpeedTime As DateTime
     Private _CurrentSpeed As Double = 0.0
 
-    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub MLFormsHome_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
         ComboBox1.Sorted = False
         ' Sorted is off so entries keep the order of the XML file.
@@ -45,10 +45,10 @@ Partial Public Class MLFormsHome
 
     Private Async Sub btnUpdate_Click(sender As Object, e As EventArgs) Handles btnUpdate.Click
         Try
-            Dim strUsername = ComboBox1.Text
-            ApplicationHandler.CheckClickLog(strUsername)
-            ApplicationHandler.WriteDownloadLog(strUsername)
-            CreateProgressByMemberConfig(strUsername)
+            Dim strDownloadName = ComboBox1.Text
+            ApplicationHandler.CheckClickLog(strDownloadName)
+            ApplicationHandler.WriteDownloadLog(strDownloadName)
+            CreateProgressByMemberConfig(strDownloadName)
             Await BeginUpdateAsync()
         Catch ex As Exception
             MessageBox.Show("Update error: " & ex.Message, "891X Updater", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -255,7 +255,7 @@ Partial Public Class MLFormsHome
     ''' <summary>
     ''' Every failure here is swallowed so closing is never blocked.
     ''' </summary>
-    Private Sub Form1_FormClosing(sender As Object, e As FormClosingEventArgs) Handles MyBase.FormClosing
+    Private Sub MLFormsHome_FormClosing(sender As Object, e As FormClosingEventArgs) Handles MyBase.FormClosing
         If Timer1 IsNot Nothing Then Timer1.Stop()
 
         Try
@@ -276,8 +276,7 @@ Partial Public Class MLFormsHome
             For Each p In Process.GetProcessesByName("WinSCP")
                 Try : p.Kill() : Catch : End Try
             Next
-            Dim winscpProcess = Process.GetProcessesByName("winscp")
-            For Each p In winscpProcess
+            For Each p In Process.GetProcessesByName("winscp")
                 Try : p.Kill() : Catch : End Try
             Next
         Catch
